@@ -414,6 +414,8 @@ Public Class EnterpriseDataSourceItem
                        Return TransactionActionResults.CreateFromStream(reader, DataSourceKey)
                    Case RemoteDataSourceCommand.GetDataSet
                        Return ExecuteDataSetResults.CreateFromStream(reader, DataSourceKey)
+                   Case RemoteDataSourceCommand.ExecuteStreamingReader
+                       Return ExecuteStreamingReaderResults.CreateFromStream(reader, DataSourceKey)
                    Case Else
                        Return Nothing
                End Select
