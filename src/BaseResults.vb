@@ -143,6 +143,7 @@ Public Class ExecuteDataSetResults
 	Protected Overrides Sub ReadResult(ByVal Reader As BinaryReader)
 		ReturnSet = New DataSet
 		ReturnSet.ReadXml(New StringReader(Reader.ReadString), XmlReadMode.ReadSchema)
+		ReturnSet.AcceptChanges()
 	End Sub
 End Class
 

@@ -168,7 +168,8 @@ Public Module EnterpriseServer
 			Dim loParameter As DbParameter = Item.CreateBlankDbParameter
 			loParameter.ParameterName = loDescriptor.ParameterName
 			loParameter.Direction = loDescriptor.Direction
-			Item.SetParameterNativeType(loParameter, loDescriptor.NativeDbType)
+			' A type that the caller never set stays unset: Npgsql takes it from the value
+			If loDescriptor.NativeDbType <> NpgsqlTypes.NpgsqlDbType.Unknown Then Item.SetParameterNativeType(loParameter, loDescriptor.NativeDbType)
 			loParameter.Value = loDescriptor.Value
 			loCommand.Parameters.Add(loParameter)
 		Next
