@@ -200,7 +200,11 @@ Public Class ExecuteStreamingReaderResults
 		Friend Reader As IDataReader
 
 		Protected Overrides Function Invoke(ByVal TargetMethod As Reflection.MethodInfo, ByVal Args() As Object) As Object
-			Return TargetMethod.Invoke(Reader, Args)
+			Try
+				Return TargetMethod.Invoke(Reader, Args)
+			Catch loEx As Reflection.TargetInvocationException
+				Throw loEx.InnerException
+			End Try
 		End Function
 	End Class
 End Class

@@ -72,7 +72,7 @@ Public Module EnterpriseServer
 			Return loOut.ToArray
 		End If
 
-		' Through the source's decryption and decompression: MAC address, client ID, ticks, command, requesting key
+		' Through the source's decryption and decompression: 6-byte MAC address, client ID, ticks, command, requesting key
 		Dim loStream As Stream = loIn
 		If loSource.CryptoProvider IsNot Nothing Then loStream = New CryptoStream(loStream, loSource.CryptoProvider.CreateDecryptor, CryptoStreamMode.Read)
 		If loSource.IsCompressed Then loStream = New DeflateStream(loStream, CompressionMode.Decompress)

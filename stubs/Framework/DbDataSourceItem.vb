@@ -214,7 +214,7 @@ Namespace Data
 		End Function
 
 		Public Overridable Function GetStreamingReader(ByVal Command As DbCommand) As IExecuteStreamingReaderReader
-			Return CType(Me.ExecuteReader(Command), IExecuteStreamingReaderReader)
+			Throw New NotSupportedException("This data source has no streaming reader.")
 		End Function
 
 		Public Overridable Function GetDatabaseName() As String
