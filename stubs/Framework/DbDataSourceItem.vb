@@ -106,7 +106,7 @@ Namespace Data
 					Return 0
 			End Select
 
-			Me.AddParameter(loCommand, "pk", RowToUpdate(QueryInfo.PrimaryKeyField, If(RowToUpdate.RowState = DataRowState.Added, DataRowVersion.Current, DataRowVersion.Original)))
+			If RowToUpdate.RowState <> DataRowState.Added Then Me.AddParameter(loCommand, "pk", RowToUpdate(QueryInfo.PrimaryKeyField, DataRowVersion.Original))
 			If RowToUpdate.RowState <> DataRowState.Deleted Then
 				For Each loColumn In loColumns
 					Me.AddParameter(loCommand, loColumn.ColumnName, RowToUpdate(loColumn))
