@@ -369,7 +369,9 @@ Public Class EnterpriseDataSourceItem
                    loRequest.Method = "POST"
 				loRequest.ContentType = "application/octet-stream"
 				loRequest.ContentLength = loOutStream.Length
-                   loRequest.GetRequestStream.Write(loOutStream.ToArray, 0, CType(loOutStream.Length, Integer))
+                   Using loRequestStream As Stream = loRequest.GetRequestStream
+                       loRequestStream.Write(loOutStream.ToArray, 0, CType(loOutStream.Length, Integer))
+                   End Using
 
                    ' Get the response from the remote server.
                    loResponse = CType(loRequest.GetResponse(), HttpWebResponse)
@@ -388,12 +390,14 @@ Public Class EnterpriseDataSourceItem
 
 		' Read the response from the stream
            loOutStream = New MemoryStream
-		Do While liTotalBytesRead < loResponse.ContentLength
+		Do While liTotalBytesRead < loResponse.ContentLength OrElse loResponse.ContentLength < 0
 			ReDim lbBuffer(8191)
                liBytesRead = loResponse.GetResponseStream.Read(lbBuffer, 0, 8192)
+               If liBytesRead = 0 Then Exit Do
                loOutStream.Write(lbBuffer, 0, liBytesRead)
 			liTotalBytesRead += liBytesRead
 		Loop
+           loResponse.Close()
            loOutStream.Seek(0, SeekOrigin.Begin)
 
 		' Create the stream reader.
@@ -426,7 +430,7 @@ Public Class EnterpriseDataSourceItem
                    .Title = "Enterprise Server Error",
                    .Text = "<html><body>The Enterprise Server responded:<br><br>" & ex.Message & "</body></html>"
                })
-               Return Nothing
+               Throw
            End Try
        End Function
 

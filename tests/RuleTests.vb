@@ -31,7 +31,7 @@ Public Class RuleTests
 		Assert.Contains("does not exist", Assert.Throws(Of EnterpriseDataSourceException)(Function() loItem.ExecuteNonQuery("DELETE FROM t_missing")).Message)
 
 		Console.SetError(loShown)
-		Assert.ThrowsAny(Of Exception)(Function() CreateItem("unknown").ExecuteScalar("SELECT 1"))
+		Assert.Throws(Of EnterpriseServerMessageException)(Function() CreateItem("unknown").ExecuteScalar("SELECT 1"))
 		Assert.Contains("The Enterprise Server responded:<br><br>The remote data source 'unknown'", loShown.ToString)
 	End Sub
 
