@@ -134,7 +134,7 @@ Public Class EnterpriseDataSourceItem
 			If loResults.ExceptionThrown Then
 				Throw New EnterpriseDataSourceException(loResults.ExceptionObject)
 			Else
-				Me.RetrieveOututValues(loResults, Command)
+				Me.RetrieveOutputValues(loResults, Command)
 				Return loResults.RecordsAffected
 			End If
 
@@ -160,7 +160,7 @@ Public Class EnterpriseDataSourceItem
 			If loResults.ExceptionThrown Then
 				Throw New EnterpriseDataSourceException(loResults.ExceptionObject)
 			Else
-				Me.RetrieveOututValues(loResults, Command)
+				Me.RetrieveOutputValues(loResults, Command)
                    Return loResults.ReturnReader
 			End If
 
@@ -186,7 +186,7 @@ Public Class EnterpriseDataSourceItem
 			If loResults.ExceptionThrown Then
 				Throw New EnterpriseDataSourceException(loResults.ExceptionObject)
 			Else
-				Me.RetrieveOututValues(loResults, Command)
+				Me.RetrieveOutputValues(loResults, Command)
 				Return loResults.ReturnValue
 			End If
 
@@ -233,7 +233,7 @@ Public Class EnterpriseDataSourceItem
                If loResults.ExceptionThrown Then
                    Throw New EnterpriseDataSourceException(loResults.ExceptionObject)
                Else
-                   Me.RetrieveOututValues(loResults, Command)
+                   Me.RetrieveOutputValues(loResults, Command)
                    Return loResults.ReturnSet
                End If
 
@@ -276,7 +276,7 @@ Public Class EnterpriseDataSourceItem
 			If loResults.ExceptionThrown Then
 				Throw New EnterpriseDataSourceException(loResults.ExceptionObject)
 			Else
-				Me.RetrieveOututValues(loResults, Command)
+				Me.RetrieveOutputValues(loResults, Command)
                    Return loResults.ReturnTable
 			End If
 
@@ -302,8 +302,8 @@ Public Class EnterpriseDataSourceItem
            End If
 	End Function
 
-	Private Sub RetrieveOututValues(ByVal loResults As BaseResults, ByVal Command As DbCommand)
-		For Each loParam As DbParameterDescriptor In loResults.GetOutputParameters
+	Private Sub RetrieveOutputValues(ByVal Results As BaseResults, ByVal Command As DbCommand)
+		For Each loParam As DbParameterDescriptor In Results.GetOutputParameters
 			Command.Parameters.Item(loParam.ParameterName).Value = loParam.Value
 		Next
        End Sub
