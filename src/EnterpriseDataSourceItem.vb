@@ -361,7 +361,7 @@ Public Class EnterpriseDataSourceItem
 
                    ' See if a timeout value was specified or if we need to use the defualt timeout of -1 (never timeout)
                    If Params.Command.CommandTimeout = 0 Then
-                       loRequest.Timeout = -1
+                       loRequest.Timeout = System.Threading.Timeout.Infinite
                    Else
                        ' CommandTimeout also needs to be passed as a value in miliseconds for the web request
                        loRequest.Timeout = Params.Command.CommandTimeout * 1000
@@ -392,7 +392,7 @@ Public Class EnterpriseDataSourceItem
            loOutStream = New MemoryStream
 		Do While liTotalBytesRead < loResponse.ContentLength OrElse loResponse.ContentLength < 0
 			ReDim lbBuffer(8191)
-               liBytesRead = loResponse.GetResponseStream.Read(lbBuffer, 0, 8192)
+               liBytesRead = loResponse.GetResponseStream.Read(lbBuffer, 0, lbBuffer.Length)
                If liBytesRead = 0 Then Exit Do
                loOutStream.Write(lbBuffer, 0, liBytesRead)
 			liTotalBytesRead += liBytesRead
